@@ -1,0 +1,5 @@
+Namespace VelneLin
+    ''' <summary>Created by Promociones; it calls no member of it.</summary>
+    Public Class Auditoria
+    End Class
+End Namespace
