@@ -5,7 +5,8 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 command -v mono >/dev/null || { apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete; }
-case "${1:-test}" in
+mode=${1:-test}
+case "$mode" in
   test) project=tests/PriroDex.Tests.vbproj ;;
   example) project=example/Example.vbproj ;;
   *) echo "usage: bash run.sh test | example" >&2; exit 2 ;;
@@ -20,7 +21,7 @@ until grep -q Listening "$log"; do
   kill -0 $server 2>/dev/null || { cat "$log"; exit 1; }
   sleep 0.2
 done
-if [ "${1:-test}" = example ]; then
+if [ "$mode" = example ]; then
   mono example/bin/Debug/net48/Example.exe
 else
   packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
