@@ -11,11 +11,15 @@ INSERT INTO PRODUCTOS VALUES (1, 1, '7840001', 'Yerba 1kg', '100', 1, 1, 1);
 INSERT INTO PRODUCTOS VALUES (2, 1, '7840002', 'Agua 2l', '200', 2, 1, 1);
 INSERT INTO PRODUCTOS VALUES (3, 1, '7840003', 'Yerba 500g', '100', 1, 1, 1);
 INSERT INTO PRODUCTOS VALUES (4, 2, '7840004', 'Jabon', '300', 3, 1, 1);
+INSERT INTO PRODUCTOS VALUES (5, 2, '7840005', 'Yerba 1kg', '100', 3, 1, 1);
 INSERT INTO PRODUCTOSUCURSAL VALUES (2, 1, 3000, 3200);
 INSERT INTO PRECIO VALUES (2, 1, 1, 5000, 4500, '2026-12-31');
 -- Product 1: tiers of 6 and 12 units for client type 1, a tier of 6 for no client type.
 INSERT INTO PROMOCIONES VALUES (1, 1, 1, 1, NULL, 1, '2026-01-01', '2026-12-31', 1, 1500, 6, 1, 0, 0, 2, 2, 1, '2026-01-01');
 INSERT INTO PROMOCIONES VALUES (2, 1, 1, 1, NULL, 1, '2026-01-01', '2026-12-31', 1, 2750.5, 12, 3, 0, 0, NULL, NULL, 1, '2026-01-01');
 INSERT INTO PROMOCIONES VALUES (3, 1, 1, 1, NULL, NULL, '2026-01-01', '2026-12-31', 1, 1400, 6, 1, 0, 0, NULL, NULL, 1, '2026-01-01');
+-- Product 3: a tier of 4 units for client type 2, one of 8 for client type 1.
+INSERT INTO PROMOCIONES VALUES (5, 1, 1, 3, NULL, 2, '2026-01-01', '2026-12-31', 1, 700, 4, 1, 0, 0, NULL, NULL, 1, '2026-01-01');
+INSERT INTO PROMOCIONES VALUES (6, 1, 1, 3, NULL, 1, '2026-01-01', '2026-12-31', 1, 650, 8, 2, 0, 0, NULL, NULL, 1, '2026-01-01');
 -- Subcategory 1: from 3 units for client type 2, with product 2 as the bonus.
 INSERT INTO PROMOCIONES VALUES (4, 1, 1, NULL, 1, 2, '2026-01-01', '2026-12-31', 1, 900, 3, 1, 10, 0, 2, 2, 1, '2026-01-01');

@@ -103,6 +103,7 @@ Public Class Promociones
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function ExisteDetallePROMOCIONES(ByVal Codigo_Producto As String, ByVal fechadesde As String, ByVal fechahasta As String, ByVal Codigo_Sucursal As String, ByVal codigo_tipo_cliente As String _
@@ -192,6 +193,7 @@ Public Class Promociones
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     ''' <summary>
@@ -253,6 +255,7 @@ Public Class Promociones
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     ''' <summary>
@@ -333,19 +336,19 @@ Public Class Promociones
         Return ds
     End Function
     ''' <summary>
-    ''' Returns an open reader over the products whose CODIGOORIGINAL equals the given number
-    ''' compared as text. The connection stays open until the caller closes the reader and the
-    ''' connection.
+    ''' Returns an open reader over the company's products whose CODIGOORIGINAL equals the given
+    ''' number compared as text. Closing the reader also closes its connection.
     ''' </summary>
     Function drProductos(ByVal codigoorinal As Long, ByVal Codigo_Empresa As Long) As SqlDataReader
 
         ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
-        sql = "SELECT P.CODPRODUCTO FROM  PRODUCTOS P WHERE P.CODIGOORIGINAL = '" & codigoorinal & "' "
+        sql = "SELECT P.CODPRODUCTO FROM  PRODUCTOS P WHERE P.CODIGOORIGINAL = '" & codigoorinal & "' AND P.CODEMPRESA = @codempresa "
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            cmd.Parameters.AddWithValue("@codempresa", Codigo_Empresa)
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally
@@ -370,8 +373,7 @@ Public Class Promociones
         If CDbl(codigo_tipo_cliente) > 0 Then
             ' Picks the promotion tier whose CANTIDADPRO is the largest one not above the quantity
             ' sold. With tiers of 6 and 12 and a sale of 10, the 6 tier applies; with a sale of 5,
-            ' no row comes back. The tier is chosen across every client type, and the outer filter
-            ' then keeps it only if that tier has a row for the requested client type.
+            ' no row comes back. Only the tiers of the requested client type are weighed.
             sql = "SELECT CONVERT(VARCHAR(10), PR.FECHADESDE, 103) AS DESDEFECHA, " & _
                 " CONVERT(VARCHAR(10), PR.FECHAHASTA, 103) AS HASTAFECHA, " & _
                 " RTRIM(M.NUMMONEDA) AS NUMMONEDA, STR(PR.IMPORTE,18,2) AS IMPORTE, " & _
@@ -420,11 +422,11 @@ Public Class Promociones
                 " WHERE PR.CODPRODUCTO = @codproducto AND PR.CODSUCURSAL = @codsucursal " & _
                 " AND PR.CODTIPOCLIENTE = @codtipocliente  AND @fecha >= FECHADESDE AND @fecha <= FECHAHASTA " & _
                 " AND PR.CANTIDADPRO = (select MAX(PRR.cantidadpro) from PROMOCIONES PRR where PRR.CODPRODUCTO = @codproducto AND PRR.CODSUCURSAL =  @codsucursal " & _
-                " AND @fecha >= PRR.FECHADESDE AND @fecha <= PRR.FECHAHASTA " & _
+                " AND PRR.CODTIPOCLIENTE = @codtipocliente AND @fecha >= PRR.FECHADESDE AND @fecha <= PRR.FECHAHASTA " & _
                 " AND PRR.CANTIDADPRO <= CAST(@cantidad AS DECIMAL(38,10)))"
         Else
-            ' Same columns and tier rule as the branch above; only the client-type condition
-            ' differs.
+            ' Same columns and tier rule as the branch above; only the client-type conditions
+            ' differ.
             sql = "SELECT CONVERT(VARCHAR(10), PR.FECHADESDE, 103) AS DESDEFECHA, " & _
                 " CONVERT(VARCHAR(10), PR.FECHAHASTA, 103) AS HASTAFECHA, " & _
                 " RTRIM(M.NUMMONEDA) AS NUMMONEDA, STR(PR.IMPORTE,18,2) AS IMPORTE, " & _
@@ -474,7 +476,7 @@ Public Class Promociones
                 " AND PR.CODTIPOCLIENTE IS NULL " & _
                 " AND @fecha >= FECHADESDE AND @fecha <= FECHAHASTA " & _
                 " AND PR.CANTIDADPRO = (select MAX(PRR.cantidadpro) from PROMOCIONES PRR where PRR.CODPRODUCTO = @codproducto AND PRR.CODSUCURSAL =  @codsucursal " & _
-                " AND @fecha >= PRR.FECHADESDE AND @fecha <= PRR.FECHAHASTA " & _
+                " AND PRR.CODTIPOCLIENTE IS NULL AND @fecha >= PRR.FECHADESDE AND @fecha <= PRR.FECHAHASTA " & _
                 " AND PRR.CANTIDADPRO <= CAST(@cantidad AS DECIMAL(38,10)))"
         End If
         Try
@@ -487,11 +489,14 @@ Public Class Promociones
             cmd.Parameters.AddWithValue("@codlista", If(codLista, ""))
             cmd.Parameters.AddWithValue("@codsucursal", If(Codigo_Sucursal, ""))
             cmd.Parameters.AddWithValue("@codtipocliente", codigo_tipo_cliente)
-            ' The returned reader keeps the connection open, so the caller must read it and close
-            ' it. cnn and dr are fields, so a second call on the same instance replaces them while
-            ' the first reader may still be in use.
-            dr = cmd.ExecuteReader()
+            ' The returned reader keeps the connection open until the caller closes it. cnn and dr
+            ' are fields, so a second call on the same instance replaces them while the first
+            ' reader may still be in use.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
         End Try
     End Function
@@ -568,7 +573,7 @@ Public Class Promociones
             cmd.Parameters.AddWithValue("@codlista", If(codLista, ""))
             cmd.Parameters.AddWithValue("@codsucursal", If(Codigo_Sucursal, ""))
             cmd.Parameters.AddWithValue("@codtipocliente", If(codigo_tipo_cliente, ""))
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try

@@ -15,6 +15,12 @@ Public Class PromocionesTests
         Return value.PadLeft(18)
     End Function
 
+    ''' <summary>Whether the connection of the last call is closed, once its reader is.</summary>
+    Private Function ConexionCerrada() As Boolean
+        Dim campo = GetType(Promociones).GetField("cnn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return CType(campo.GetValue(promociones), SqlClient.SqlConnection).State = ConnectionState.Closed
+    End Function
+
     <Fact>
     Public Sub DsRecorrerCodigo_lists_a_company_products_or_subcategories()
         Assert.Equal({"1", "2", "3"}, Column(promociones.DsRecorrerCodigo(1), "CODPRODUCTO"))
@@ -78,6 +84,7 @@ Public Class PromocionesTests
         End While
         dr.Close()
         Assert.Equal({"1", "3"}, codigos)
+        Assert.True(ConexionCerrada())
     End Sub
 
     ''' <summary>The rows of a reader, each as its IMPORTE, cantidadPro and PRECIOVENTA.</summary>
@@ -100,6 +107,10 @@ Public Class PromocionesTests
         Assert.Equal({Importe("2750.50"), "12", ""}, doce)
         Dim sinTipo = Assert.Single(Filas(promociones.ExisteProductoEnPromocion("1", "2026-06-15", "10", "1", "1", "0")))
         Assert.Equal(Importe("1400.00"), sinTipo(0))
+        Assert.True(ConexionCerrada())
+        ' A higher tier of another client type leaves the requested type's own tier in force.
+        Assert.Equal(Importe("700.00"), Assert.Single(Filas(promociones.ExisteProductoEnPromocion("3", "2026-06-15", "10", "1", "1", "2")))(0))
+        Assert.Equal(Importe("1400.00"), Assert.Single(Filas(promociones.ExisteProductoEnPromocion("1", "2026-06-15", "12", "1", "1", "0")))(0))
     End Sub
 
     <Fact>
@@ -109,6 +120,7 @@ Public Class PromocionesTests
         Assert.Equal({Importe("900.00"), "Agua 2l"}, {dr("IMPORTE"), dr("DESPRODUCTOREF")})
         Assert.IsType(Of DBNull)(dr("CODPRODUCTO"))
         dr.Close()
+        Assert.True(ConexionCerrada())
         Assert.Empty(Filas(promociones.ExisteSubCategoriaEnPromocion("1", "2026-06-15", 5D, "1", "1", "1")))
     End Sub
 End Class
