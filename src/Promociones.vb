@@ -339,12 +339,12 @@ Public Class Promociones
     ''' Returns an open reader over the company's products whose CODIGOORIGINAL equals the given
     ''' number compared as text. Closing the reader also closes its connection.
     ''' </summary>
-    Function drProductos(ByVal codigoorinal As Long, ByVal Codigo_Empresa As Long) As SqlDataReader
+    Function drProductos(ByVal codigooriginal As Long, ByVal Codigo_Empresa As Long) As SqlDataReader
 
         ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
-        sql = "SELECT P.CODPRODUCTO FROM  PRODUCTOS P WHERE P.CODIGOORIGINAL = '" & codigoorinal & "' AND P.CODEMPRESA = @codempresa "
+        sql = "SELECT P.CODPRODUCTO FROM  PRODUCTOS P WHERE P.CODIGOORIGINAL = '" & codigooriginal & "' AND P.CODEMPRESA = @codempresa "
         Try
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@codempresa", Codigo_Empresa)
