@@ -26,10 +26,7 @@ Public Class Promociones
     ''' The DataSet is filled before the connection is closed, so it stays usable afterwards.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal empcodigo As Long, Optional ByVal tipoPromo As Long = 0) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
-        sql = ""
         If (tipoPromo = 0) Then
             sql = "SELECT CODPRODUCTO FROM PRODUCTOS WHERE CODEMPRESA = " & empcodigo & ""
         Else
@@ -47,9 +44,7 @@ Public Class Promociones
     ''' versus NUMSUBCATEGORIA and DESSUBCATEGORIA).
     ''' </summary>
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, ByVal empcodigo As Long, Optional ByVal tipoPromo As Long = 0) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         If (tipoPromo = 0) Then
             da = New SqlDataAdapter("SELECT CODPRODUCTO, RTRIM(CODIGOBARRA) AS CODIGOBARRA, " & _
             " RTRIM(DESPRODUCTO) AS DESPRODUCTO, RTRIM(CODIGOORIGINAL) AS CODIGOORIGINAL " & _
@@ -72,7 +67,6 @@ Public Class Promociones
     Public Function ExistePROMOCIONES(ByVal Codigo_Producto As String, ByVal Codigo_Empresa As Long) As Boolean
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         ' The count is taken twice, once per WHEN. A count is never negative and never NULL, so
         ' Existe is always exactly 'True' or 'False', and one row always comes back.
         sql = "select case when " & _
@@ -110,7 +104,6 @@ Public Class Promociones
                                              , ByVal cantidadPRO As String, Optional ByVal Codigo_ProductoREF As Long = Nothing, Optional ByVal Sub_CategoriaREF As Long = Nothing) As Boolean
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         ' An Optional Long defaulting to Nothing holds 0, so a reference code of 0 counts as not
         ' given. The two references pick one of four query shapes, each adding CODSUBCATEGORIAREF
         ' and/or CODPRODUCTOREF to the match.
@@ -204,7 +197,6 @@ Public Class Promociones
                                              , ByVal cantidad As String, Optional ByVal Codigo_ProductoREF As Long = Nothing, Optional ByVal Sub_CategoriaREF As Long = Nothing) As Boolean
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         If Codigo_ProductoREF = Nothing Then
             ' Unlike the product check, this one also requires the client type to match. Rows with
             ' a null CODTIPOCLIENTE are therefore never counted.
@@ -266,7 +258,6 @@ Public Class Promociones
     ''' is missing. ISNULL turns absent optional codes into 0 and absent names into ''.
     ''' </summary>
     Public Function CargarPROMOCIONES(ByVal codigo_de_busqueda As Long, candecimal As Long, ByVal empcodigo As Long, Optional ByVal tipoPromo As Long = 0) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
         da = New SqlDataAdapter
         ' Only the adapter construction is inside this Try. Fill runs after it, so a failing query
@@ -343,7 +334,6 @@ Public Class Promociones
 
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         sql = "SELECT P.CODPRODUCTO FROM  PRODUCTOS P WHERE P.CODIGOORIGINAL = '" & codigooriginal & "' AND P.CODEMPRESA = @codempresa "
         Try
             cmd = New SqlCommand(sql, cnn)
@@ -367,7 +357,6 @@ Public Class Promociones
         ' e.g. "1.234,50" becomes "1234.50". A null CANTIDAD throws here, before any query runs.
         CANTIDAD = CANTIDAD.Replace(".", "")
         CANTIDAD = CANTIDAD.Replace(",", ".")
-        sql = ""
         ' A positive client type selects promotions for that type. Zero or less selects only
         ' promotions with no client type. CDbl throws on text that is not a number.
         If CDbl(codigo_tipo_cliente) > 0 Then
@@ -508,7 +497,6 @@ Public Class Promociones
                                                   , ByVal CANTIDAD As Decimal, ByVal codLista As String, ByVal Codigo_Sucursal As String, ByVal codigo_tipo_cliente As String) As SqlDataReader
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         ' Subcategory promotions may have no CODPRODUCTO, hence the LEFT JOIN on PRODUCTOS. In
         ' that case CODIGOBARRA, DESPRODUCTO and CODPRODUCTO come back as DBNull. Here the tier
         ' subquery also filters by client type. A promotion with a null CODTIPOCLIENTE never
